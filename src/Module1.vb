@@ -49,9 +49,9 @@ Module Module1
         Dim Data As Data
         jl = ""
         Dim d As New FileInfo(FileName)
-        Dim p0() As String = d.FullName.Split("\"c)
+        Dim p0() As String = d.FullName.Split(IO.Path.DirectorySeparatorChar)
         p = p0(p0.GetUpperBound(0))
-        ' The name is the last backslash segment cut at its first dot, so C:\work\sum.cpp gives
+        ' The name is the last path segment cut at its first dot, so C:\work\sum.cpp gives
         ' "sum". This value also names the report, the data folder and the process image killed on
         ' a timeout.
         sDir = p.Split("."c)(0)
@@ -311,7 +311,7 @@ Module Module1
         ExpectedOut = ""
         Mem = 0
         ' The file name has 0.1 ms resolution, so each case gets its own capture file.
-        tmpout = IO.Path.Combine(My.Application.Info.DirectoryPath, "TMP\" & Format(Now, "yyyy_MM_dd_HH_mm_ss_ffff") & ".txt")
+        tmpout = IO.Path.Combine(My.Application.Info.DirectoryPath, "TMP", Format(Now, "yyyy_MM_dd_HH_mm_ss_ffff") & ".txt")
         ' cmd /c strips the outer pair of quotes, leaving the quoted program, input and output
         ' paths intact. The program's stdout goes to tmpout, not to the redirected pipe.
         File = "Cmd.exe /c " & """" & """" & File & """" & " < " & """" & Inputs & """" & " > " & """" & tmpout & """" & """"
@@ -335,12 +335,11 @@ Module Module1
 
         p.Start()
 
-        ' The loop busy-polls until the limit passes or the process exits. Mem keeps the last
-        ' successful sample, not the peak. A failed read, including one past Integer range, is
-        ' ignored.
+        ' The loop busy-polls until the limit passes or the process exits. Mem keeps the largest
+        ' successful sample, the peak. A failed read, including one past Integer range, is ignored.
         While (Now.Subtract(p.StartTime).TotalMilliseconds <= TimeLimit) And Not p.HasExited
             Try
-                Mem = p.WorkingSet64
+                Mem = Math.Max(Mem, p.WorkingSet64)
             Catch ex As Exception
             End Try
         End While

@@ -33,8 +33,8 @@ Public Class VijosData
         Dim tmp() As String = Split(m_rd.ReadLine(), "|")
         ' Seconds become milliseconds: "1.5" gives 1500.
         m_TimeLimit = CDbl(tmp(2)) * 1000
-        m_inf = Path.Combine(m_FilePath, "input\" & tmp(0))
-        m_outf = Path.Combine(m_FilePath, "output\" & tmp(1))
+        m_inf = Path.Combine(m_FilePath, "input", tmp(0))
+        m_outf = Path.Combine(m_FilePath, "output", tmp(1))
         m_i += 1
         ' A missing file returns False, which ends the loop in Test and skips every later case.
         Return (File.Exists(m_inf) And File.Exists(m_outf))

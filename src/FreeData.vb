@@ -15,8 +15,9 @@ Public Class FreeData
 
     Public Sub New(FilePath As String)
         m_FilePath = FilePath
-        If Not File.Exists(Path.Combine(FilePath, "Config")) Then Return
-        For Each item As String In Split(Trim(File.ReadAllText(Path.Combine(FilePath, "Config"))), ";")
+        Dim config As String = Path.Combine(FilePath, "Config")
+        If Not File.Exists(config) Then Return
+        For Each item As String In Split(Trim(File.ReadAllText(config)), ";")
             Dim tmp() As String = Split(item, "=")
             Select Case Trim(tmp(0))
                 Case "TimeLimit"

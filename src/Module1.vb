@@ -8,7 +8,7 @@ Imports System.Diagnostics
 Module Module1
     Private tmpout As String = ""
     Private jl, zt, errorf, hz, m_File As String
-    Private RunTimeMS, MemoryKB As Integer
+    Private RunTimeMS As Integer, MemoryKB As Long
     Private m_Report As Boolean
     Private Type As Enums.DataType = Enums.DataType.Free
     Private m_Stream As StreamWriter
@@ -51,10 +51,10 @@ Module Module1
         Dim d As New FileInfo(FileName)
         Dim p0() As String = d.FullName.Split(IO.Path.DirectorySeparatorChar)
         p = p0(p0.GetUpperBound(0))
-        ' The name is the last path segment cut at its first dot, so C:\work\sum.cpp gives
-        ' "sum". This value also names the report, the data folder and the process image killed on
-        ' a timeout.
-        sDir = p.Split("."c)(0)
+        ' The name is the last path segment less its extension, so C:\work\Prog.name.cpp gives
+        ' "Prog.name". This value also names the report, the data folder and the process image
+        ' killed on a timeout.
+        sDir = IO.Path.GetFileNameWithoutExtension(p)
         m_File = sDir
 
         Console.Write("Do you need a text report (Y/N) ?")
@@ -237,6 +237,8 @@ Module Module1
         p.StartInfo = spi
 
         p.Start()
+        ' Both streams are read while the compiler runs, so a full pipe cannot block it.
+        Dim ErrRead = p.StandardError.ReadToEndAsync(), OutRead = p.StandardOutput.ReadToEndAsync()
         ' The compiler gets at most 5 seconds.
         p.WaitForExit(5000)
 
@@ -268,9 +270,9 @@ Module Module1
                 IO.File.Delete(errorf)
             End If
         Else
-            If Not p.StandardError.EndOfStream Then error1 = p.StandardError.ReadToEnd
+            error1 = ErrRead.Result
             ' Compiler output on stdout is shown only when stderr is empty.
-            If (error1 = "") AndAlso Not p.StandardOutput.EndOfStream Then error1 = p.StandardOutput.ReadToEnd
+            If error1 = "" Then error1 = OutRead.Result
         End If
 
         p.Close()
@@ -334,11 +336,15 @@ Module Module1
         p.StartInfo = spi
 
         p.Start()
+        ' Stderr is read while the program runs, so a full pipe cannot block it.
+        Dim ErrRead = p.StandardError.ReadToEndAsync()
 
         ' The loop busy-polls until the limit passes or the process exits. Mem keeps the largest
-        ' successful sample, the peak. A failed read, including one past Integer range, is ignored.
+        ' successful sample, the peak, each taken afresh. A failed read, including one past Integer
+        ' range, is ignored.
         While (Now.Subtract(p.StartTime).TotalMilliseconds <= TimeLimit) And Not p.HasExited
             Try
+                p.Refresh()
                 Mem = Math.Max(Mem, p.WorkingSet64)
             Catch ex As Exception
             End Try
@@ -365,10 +371,12 @@ Module Module1
             End Try
             w("Test #" & i & ": Time Limit Exceeded")
             zt = "Time Limit Exceeded"
+            p.Close()
             Return False
         ElseIf Mem > MemoryLimit Then
             w("Test #" & i & ": Memory Limit Exceeded")
             zt = "Memory Limit Exceeded"
+            p.Close()
             Return False
         Else
             Dim ErrorStr As String = ""
@@ -380,7 +388,7 @@ Module Module1
                 If Not rd1.EndOfStream Then StdOut = Replace(rd1.ReadToEnd, "Invalid keyboard code specified" & vbCrLf, "")
                 rd1.Close()
             End If
-            If Not p.StandardError.EndOfStream Then ErrorStr = p.StandardError.ReadToEnd()
+            ErrorStr = ErrRead.Result
             chk = False
             If ExpectedOut = StdOut Then
                 w("Test #" & i & ": Accepted(" & UsedMS.ToString & "ms, " & (Mem / 1024) & "KB)")

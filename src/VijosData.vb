@@ -21,8 +21,13 @@ Public Class VijosData
     Public Sub New(FilePath As String)
         m_FilePath = FilePath
         m_rd = New StreamReader(Path.Combine(FilePath, "Config.ini"))
-        ' An empty or non-numeric first line throws here.
-        m_Count = Integer.Parse(m_rd.ReadLine())
+        ' An empty or non-numeric first line throws here, after the reader is closed.
+        Try
+            m_Count = Integer.Parse(m_rd.ReadLine())
+        Catch
+            m_rd.Close()
+            Throw
+        End Try
     End Sub
 
     Public Overrides Function [Next]() As Boolean
@@ -36,8 +41,11 @@ Public Class VijosData
         m_inf = Path.Combine(m_FilePath, "input", tmp(0))
         m_outf = Path.Combine(m_FilePath, "output", tmp(1))
         m_i += 1
-        ' A missing file returns False, which ends the loop in Test and skips every later case.
-        Return (File.Exists(m_inf) And File.Exists(m_outf))
+        ' A missing file returns False, which ends the loop in Test and skips every later case, so the
+        ' reader is closed.
+        Dim Found As Boolean = File.Exists(m_inf) And File.Exists(m_outf)
+        If Not Found Then m_rd.Close()
+        Return Found
     End Function
 
     Public Overrides Function InputFile() As String

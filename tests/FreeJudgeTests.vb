@@ -60,11 +60,13 @@ Public Class FreeJudgeTests
 
     <Fact>
     Public Sub CompileErrorShowsTheCompilersMessage()
-        Put("bad.cpp", "int main({")
+        ' Over a megabyte of messages, far more than a pipe holds.
+        Put("bad.cpp", String.Join(vbLf, Enumerable.Range(0, 10000).Select(Function(i) "int a" & i & " = ;")))
         SumData("bad")
         Dim out As String = Run("bad.cpp", "N", "Free")
         Assert.Contains("Compile fail", out)
         Assert.Contains("error:", out)
+        Assert.Contains("int a9999 = ;", out)
         Assert.DoesNotContain("Test #1", out)
         Assert.Contains("Status: Compile Error", out)
     End Sub

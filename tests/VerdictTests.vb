@@ -32,17 +32,20 @@ Public Class VerdictTests
     <Fact>
     Public Sub MemoryOverTheLimitIsMemoryLimitExceeded()
         Put("big.cpp", "#include <iostream>" & vbLf & "#include <cstring>" & vbLf & "#include <unistd.h>" & vbLf &
-            "int main(){long a,b;std::cin>>a>>b;char*p=new char[64<<20];memset(p,1,64<<20);usleep(100000);std::cout<<a+b+p[9]-1<<std::endl;}")
+            "int main(){long a,b;std::cin>>a>>b;char*p=new char[1100<<20];memset(p,1,1100<<20);usleep(100000);std::cout<<a+b+p[9]-1<<std::endl;}")
         SumData("big")
-        Put("big/Config", "MemoryLimit=16777216")
+        Put("big/Config", "TimeLimit=5000;MemoryLimit=16777216")
         Dim out As String = Run("big.cpp", "N", "Free")
         Assert.Contains("Test #1: Memory Limit Exceeded", out)
         Assert.Contains("Status: Memory Limit Exceeded", out)
+        ' Under the limit, the two cases' memory adds up past Integer's range.
+        Put("big/Config", "TimeLimit=5000;MemoryLimit=2000000000")
+        Assert.Contains("Status: Accepted", Run("big.cpp", "N", "Free"))
     End Sub
 
     <Fact>
     Public Sub NonZeroExitWithoutOutputIsRuntimeError()
-        Put("fail.c", "#include <stdio.h>" & vbLf & "int main(){fprintf(stderr,""oops"");return 3;}")
+        Put("fail.c", "#include <stdio.h>" & vbLf & "int main(){for(int i=0;i<20000;i++)fprintf(stderr,""oops"");return 3;}")
         SumData("fail")
         Dim out As String = Run("fail.c", "N", "Free")
         Assert.Contains("Test #1: Runtime Error #3" & Environment.NewLine & "StdError: oops", out)

@@ -136,8 +136,7 @@ Module Module1
             Do While Data.Next()
                 zt = "Running #" & TT.ToString() & " - " & RunTimeMS.ToString() & "ms"
                 ReStatus(zt)
-                ' TT + 1 makes reported test numbers start at 1. RunExe returns its Boolean as the
-                ' string "True" or "False", which If converts back.
+                ' TT + 1 makes reported test numbers start at 1.
                 If RunExe(Data.InputFile(), Data.OutputFile(), b, TT + 1, Data.TimeLimit, Data.MemoryLimit) Then Temp += 1
                 TT += 1
             Loop
@@ -305,7 +304,7 @@ Module Module1
     ''' <param name="File">测试程序文件</param>
     ''' <param name="i">测试数据编号</param>
     ''' <returns>是否返回正确</returns>
-    Public Function RunExe(ByVal Inputs As String, ByVal Outputs As String, ByVal File As String, ByVal i As Integer, ByVal TimeLimit As Integer, ByVal MemoryLimit As Integer) As String
+    Public Function RunExe(ByVal Inputs As String, ByVal Outputs As String, ByVal File As String, ByVal i As Integer, ByVal TimeLimit As Integer, ByVal MemoryLimit As Integer) As Boolean
 
         Dim p As New Process, a As String, spi As ProcessStartInfo, UsedMS As Double
         Dim StartTime As Date, ts As TimeSpan

@@ -7,7 +7,7 @@ Imports System.Diagnostics
 ''' </summary>
 Module Module1
     Private tmpout As String = ""
-    Private jl, zt, errorf, hz, m_File As String
+    Private zt, errorf, hz, m_File As String
     Private RunTimeMS As Integer, MemoryKB As Long
     Private m_Report As Boolean
     Private Type As Enums.DataType = Enums.DataType.Free
@@ -47,7 +47,6 @@ Module Module1
         Dim a As String = ""
         Dim b As String = ""
         Dim Data As Data
-        jl = ""
         Dim d As New FileInfo(FileName)
         Dim p0() As String = d.FullName.Split(IO.Path.DirectorySeparatorChar)
         p = p0(p0.GetUpperBound(0))
@@ -244,7 +243,7 @@ Module Module1
         StartTime = Now
         ts = StartTime.Subtract(p.StartTime)
 
-        RunTimeMS = Math.Max(Fix(ts.TotalMilliseconds) - 0, 0)
+        RunTimeMS = Math.Max(Fix(ts.TotalMilliseconds), 0)
 
         If Not p.HasExited Then
             ' Process.Kill stops only cmd.exe itself, so the compiler stages it started are killed

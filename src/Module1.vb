@@ -8,7 +8,7 @@ Imports System.Diagnostics
 Module Module1
     Private tmpout As String = ""
     Private zt, errorf, hz, m_File As String
-    Private RunTimeMS As Integer, MemoryKB As Long
+    Private RunTimeMS As Integer, MemoryBytes As Long
     Private m_Report As Boolean
     Private Type As Enums.DataType = Enums.DataType.Free
     Private m_Stream As StreamWriter
@@ -43,7 +43,7 @@ Module Module1
     ''' <param name="FileName">待评测的程序文件名</param>
     Public Sub Test(ByVal FileName As String)
         ReStatus()
-        Dim sDir, p As String, TT, Temp As Integer
+        Dim sDir, p As String, Total, Passed As Integer
         Dim a As String = ""
         Dim b As String = ""
         Dim Data As Data
@@ -116,8 +116,8 @@ Module Module1
         If (hz = "exe" OrElse RunCom(a, hz = "pas")) Then
             zt = "Running"
             ReStatus(zt)
-            TT = 0
-            Temp = 0
+            Total = 0
+            Passed = 0
 
             Select Case Type
                 Case Enums.DataType.Free
@@ -133,22 +133,22 @@ Module Module1
             ' TMP holds one output capture file per case and is removed after the loop.
             If Directory.Exists(IO.Path.Combine(My.Application.Info.DirectoryPath, "TMP")) = False Then Directory.CreateDirectory(IO.Path.Combine(My.Application.Info.DirectoryPath, "TMP"))
             Do While Data.Next()
-                zt = "Running #" & TT.ToString() & " - " & RunTimeMS.ToString() & "ms"
+                zt = "Running #" & Total.ToString() & " - " & RunTimeMS.ToString() & "ms"
                 ReStatus(zt)
-                ' TT + 1 makes reported test numbers start at 1.
-                If RunExe(Data.InputFile(), Data.OutputFile(), b, TT + 1, Data.TimeLimit, Data.MemoryLimit) Then Temp += 1
-                TT += 1
+                ' Total + 1 makes reported test numbers start at 1.
+                If RunExe(Data.InputFile(), Data.OutputFile(), b, Total + 1, Data.TimeLimit, Data.MemoryLimit) Then Passed += 1
+                Total += 1
             Loop
 
             DeleteDir(IO.Path.Combine(My.Application.Info.DirectoryPath, "TMP"))
 
             ' If any case failed, zt keeps the verdict of the last failing case set inside RunExe.
-            If TT = Temp Then
+            If Total = Passed Then
                 zt = "Accepted"
                 ReStatus(zt)
             End If
 
-            If TT = 0 Then
+            If Total = 0 Then
                 zt = "Internal Error"
                 ReStatus(zt)
                 w("Data set not found.")
@@ -169,14 +169,14 @@ Module Module1
                 w("        output[N].txt")
             Else
                 ' Score is passed over total, rounded; 7 of 10 gives 70. Time and memory are sums
-                ' over accepted cases only, and MemoryKB holds bytes, hence the division by 1024.
-                w("Score:" & FormatNumber((Temp / TT) * 100, 0) & ", Time usage: " & RunTimeMS.ToString & "ms, Memory usage: " & (MemoryKB / 1024) & "KB")
+                ' over accepted cases only, and memory is summed in bytes, hence the division by 1024.
+                w("Score:" & FormatNumber((Passed / Total) * 100, 0) & ", Time usage: " & RunTimeMS.ToString & "ms, Memory usage: " & (MemoryBytes / 1024) & "KB")
             End If
         Else
             zt = "Compile Error"
             ReStatus(zt)
-            TT = 100
-            Temp = 0
+            Total = 100
+            Passed = 0
         End If
 
         w("Status: " & zt)
@@ -211,11 +211,10 @@ Module Module1
     ''' <returns>是否编译成功</returns>
     Public Function RunCom(ByVal File As String, ByVal Pascal As Boolean) As Boolean
 
-        ' This local RunTimeMS shadows the module field, so compile time never adds to the
-        ' run-time total.
+        ' Compile time is kept in UsedMS, apart from the run-time total.
         Dim a, b As String, p As New Process
         Dim spi As ProcessStartInfo
-        Dim RunTimeMS As Double
+        Dim UsedMS As Double
         Dim rd As StreamReader, StartTime As Date, ts As TimeSpan
 
         ' A trailing space guarantees InStr finds one, so a command with no arguments still splits
@@ -243,7 +242,7 @@ Module Module1
         StartTime = Now
         ts = StartTime.Subtract(p.StartTime)
 
-        RunTimeMS = Math.Max(Fix(ts.TotalMilliseconds), 0)
+        UsedMS = Math.Max(Fix(ts.TotalMilliseconds), 0)
 
         If Not p.HasExited Then
             ' Process.Kill stops only cmd.exe itself, so the compiler stages it started are killed
@@ -286,7 +285,7 @@ Module Module1
         b = Replace(b, My.Application.Info.DirectoryPath, "\")
         ' Success is decided by foo.exe existing, not by the compiler's exit code.
         If IO.File.Exists(IO.Path.Combine(My.Application.Info.DirectoryPath, "foo.exe")) Then
-            w("Compile successful(" & RunTimeMS.ToString & "ms)")
+            w("Compile successful(" & UsedMS.ToString & "ms)")
             Return True
         Else
             w("Compile fail")
@@ -391,7 +390,7 @@ Module Module1
             If ExpectedOut = StdOut Then
                 w("Test #" & i & ": Accepted(" & UsedMS.ToString & "ms, " & (Mem / 1024) & "KB)")
                 RunTimeMS += UsedMS
-                MemoryKB += Mem
+                MemoryBytes += Mem
                 chk = True
             Else
                 If StdOut = "" Then
